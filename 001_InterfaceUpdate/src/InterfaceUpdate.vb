@@ -156,12 +156,14 @@ Public Class InterfaceUpdate
                                 dia4.ShowDialog(Me)
                                 Me.Visible = True
                                 Me.Close()
+                                Exit Sub
 
                             Catch ex As Exception
                                 dia2.Close()
                                 dia3.Close()
                                 MessageBox.Show(ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                 Me.Close()
+                                Exit Sub
                             End Try
                         Else
                             OK_Button.Enabled = True
@@ -172,11 +174,12 @@ Public Class InterfaceUpdate
                         HID_CP2110_Close(g_devID)
                         g_devID = 0
                         Me.Close()
+                        Exit Sub
                 End Select
             End If
 
-            ' Reached on every path except Retry and a successful update. DialogVI's Cancel
-            ' decides whether the form closes.
+            ' Reached when the device can't be opened or read, or can't enter flash mode. DialogVI's
+            ' Cancel decides whether the form closes.
             HID_CP2110_Close(g_devID)
             g_devID = 0
 
@@ -478,7 +481,7 @@ Public Class InterfaceUpdate
         Return retpar
     End Function
     Private Sub InterfaceUpdate_Closing(ByVal sender As System.Object, _
-                                        ByVal e As System.ComponentModel.CancelEventArgs)
+                                        ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If 0 <> g_devID Then
             HID_CP2110_Close(g_devID)
         End If
