@@ -10,7 +10,6 @@ using jp.co.belbefen.ysa.service.commons.sys;
 using jp.co.belbefen.ysa.service.commons.utils;
 using log4net;
 using Ionic.Zip;
-using jp.co.belbefen.ysa.service.client.dao;
 using System.Windows.Forms;
 
 namespace jp.co.belbefen.ysa.service.client

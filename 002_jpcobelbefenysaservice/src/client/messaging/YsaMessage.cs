@@ -6,7 +6,6 @@ using System.Xml;
 using jp.co.belbefen.ysa.service.client.net;
 using jp.co.belbefen.ysa.service.client.sys;
 using jp.co.belbefen.ysa.service.commons.utils;
-using jp.co.belbefen.ysa.service.client.update.service;
 using log4net;
 
 namespace jp.co.belbefen.ysa.service.client.messaging

@@ -1,4 +1,5 @@
 using System.Xml;
+using jp.co.belbefen.ysa.service.client.update.mesasgeing;
 
 namespace jp.co.belbefen.ysa.service.client.messaging
 {
@@ -8,7 +9,7 @@ namespace jp.co.belbefen.ysa.service.client.messaging
         private static string DEF_REQUEST_VER_101 = "1.01";
 
         public YsaMessageItemInfo info;
-        public YsaMessageItemSystem system;
+        public YsaUpdateMessageItemSystem system;
 
 
 
@@ -19,7 +20,7 @@ namespace jp.co.belbefen.ysa.service.client.messaging
         {
             YsaMessageRequest result = new YsaMessageRequest();
             result.info   = YsaMessageItemInfo.paseXml(dom.SelectSingleNode("/YsaRequest/info"));
-            result.system = YsaMessageItemSystem.paseXml(dom.SelectSingleNode("/YsaRequest/request/system"));
+            result.system = YsaUpdateMessageItemSystem.paseXml(dom.SelectSingleNode("/YsaRequest/request/system"));
 
             return result;
         }

@@ -2,6 +2,7 @@ using System;
 using System.Text;
 using System.Xml;
 using System.Xml.Schema;
+using jp.co.belbefen.ysa.service.client.update.mesasgeing;
 
 namespace jp.co.belbefen.ysa.service.client.messaging {
     public class YsaMessageResponse {
@@ -10,7 +11,7 @@ namespace jp.co.belbefen.ysa.service.client.messaging {
         public String message = "";
         public String saveFile = "";
         public YsaMessageItemInfo info;
-        public YsaMessageItemSystem system;
+        public YsaUpdateMessageItemSystem system;
         /// <summary>
         /// Copies the request's info and system blocks so the response echoes them back.
         /// </summary>

@@ -5,7 +5,6 @@ using System.Diagnostics;
 using log4net;
 using log4net.Config;
 using System.Reflection;
-using jp.co.belbefen.ysa.service.client.update.pcd;
 using System.Windows.Forms;
 using System.Threading;
 

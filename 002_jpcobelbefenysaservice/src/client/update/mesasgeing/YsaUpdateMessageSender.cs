@@ -1,5 +1,4 @@
 using jp.co.belbefen.ysa.service.client.net;
-using jp.co.belbefen.ysa.service.client.security;
 using jp.co.belbefen.ysa.service.client.sys;
 using System;
 using System.Windows.Forms;
