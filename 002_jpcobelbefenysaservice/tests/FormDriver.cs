@@ -80,6 +80,17 @@ namespace YsaServiceClient.Tests
             return f => Find<Button>(f, name).PerformClick();
         }
 
+        /// <summary>Types the user ID and the password into the login window and clicks its start button.</summary>
+        public static Action<Form> LoginAs(string user, string password)
+        {
+            return f =>
+            {
+                Find<TextBox>(f, "userBox").Text = user;
+                Find<MaskedTextBox>(f, "passwordBox").Text = password;
+                Find<Button>(f, "btnStart").PerformClick();
+            };
+        }
+
         /// <summary>A message box's text.</summary>
         public static string MessageText(Form f)
         {

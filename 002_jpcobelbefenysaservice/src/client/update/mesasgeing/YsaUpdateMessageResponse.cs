@@ -31,6 +31,8 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         {
             YsaUpdateMessageResponse res = new YsaUpdateMessageResponse();
             res.dom.LoadXml(xml);
+            res.status = res.dom.SelectSingleNode("/YsaUpdateResponse/response/status").InnerText;
+            res.message = res.dom.SelectSingleNode("/YsaUpdateResponse/response/message").InnerText;
             return res;
         }
 
