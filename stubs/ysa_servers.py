@@ -163,6 +163,9 @@ class Handler(BaseHTTPRequestHandler):
             return self.send(update_response(0, "", escape(module_xml().decode("utf-8"))), "text/xml;charset=UTF-8")
         if function == "DUF060":
             return self.send(module_xml(), "application/octet-stream", "Module.xml")
+        if function == "DUF070" and args.zip:
+            with open(args.zip, "rb") as f:
+                return self.send(f.read(), "application/octet-stream", args.zip_name)
         if function in ("DUF040", "DUF070"):
             listed = [(f.findtext("file-path", ""), f.findtext("file-name", ""))
                       for f in (param.iter("file-info") if param is not None else [])]
@@ -203,6 +206,7 @@ def main():
     p.add_argument("--release-version", type=int, default=2)
     p.add_argument("--required", action="store_true", help="the release says the update is required")
     p.add_argument("--zip-name", default="update.zip", help="as sc.cfg.dir.tmp.update.zip")
+    p.add_argument("--zip", help="a zip file to send for DUF070 instead of one built from the release")
     args = p.parse_args()
     server = ThreadingHTTPServer(("127.0.0.1", args.port), Handler)
     server.serve_forever()

@@ -91,6 +91,17 @@ namespace YsaServiceClient.Tests
             };
         }
 
+        /// <summary>Answers a message box with the button of that result.</summary>
+        public static Action<Form> Choose(DialogResult result)
+        {
+            return f =>
+            {
+                Button button = f.Controls.OfType<Button>().FirstOrDefault(b => b.DialogResult == result);
+                if (button != null) button.PerformClick();
+                else { f.DialogResult = result; f.Close(); }
+            };
+        }
+
         /// <summary>A message box's text.</summary>
         public static string MessageText(Form f)
         {

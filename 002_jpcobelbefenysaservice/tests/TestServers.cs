@@ -19,9 +19,13 @@ namespace YsaServiceClient.Tests
 
         public ServerStub(params string[] options)
         {
-            Directory.CreateDirectory(Path.Combine(Release, "YsaService"));
-            File.WriteAllText(Path.Combine(Release, "YsaService", "version.csv"), "YSASS-D,2.1.0\n");
-            File.Copy(Path.Combine(RepoRoot, "stubs", "ysasd.sh"), Path.Combine(Release, "YsaService", "YSASS-D"));
+            // The release: the files the installer laid down.
+            string app = YsaProperty.V_SC_CFG_DIR_APPLICATION;
+            Directory.CreateDirectory(Path.Combine(Release, Path.GetFileName(app)));
+            foreach (string name in new[] { YsaProperty.SC_CFG_FILE_DIRECT_EXE, YsaProperty.SC_CFG_FILE_DIRECT_VERSION })
+            {
+                File.Copy(Path.Combine(app, name), Path.Combine(Release, Path.GetFileName(app), name));
+            }
             Start(options);
         }
 

@@ -460,7 +460,8 @@ namespace jp.co.belbefen.ysa.service.client.update.action
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF999;
             req.system.version = "1.0";
-            req.paramXml = errmsg;
+            // The report is text (stack traces hold '<' and '&'), so it goes into param escaped.
+            req.paramXml = System.Security.SecurityElement.Escape(errmsg);
 
             String responce = YsaUpdateMessageSender.sendMessageAndGetResponce(req);
 
