@@ -18,8 +18,9 @@ namespace YsaServiceClient.Tests
         public LoginFormTests()
         {
             FormDriver.Install();
-            // A fresh start of the client: nothing read yet.
+            // A fresh start of the client: nothing read yet, no lock held by an earlier start here.
             YsadUtil.serialNo = "";
+            if (YsaLockUtil.ServiceClient != null) YsaLockUtil.clear();
         }
 
         [Fact]
