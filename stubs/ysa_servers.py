@@ -12,7 +12,7 @@ client's App.config points.
 The service sign-in is where the product's use is authorized (a licence check): it always
 refuses. The update server's licence (DUF010) is always refused too.
 """
-import argparse, hashlib, io, os, re, threading, time, urllib.parse, zipfile
+import argparse, hashlib, io, os, re, time, urllib.parse, zipfile
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 from xml.etree import ElementTree as ET
 from xml.sax.saxutils import escape
@@ -50,9 +50,9 @@ def zip_of(entries):
     buf = io.BytesIO()
     with zipfile.ZipFile(buf, "w", zipfile.ZIP_DEFLATED) as z:
         for path, name in entries:
-            full = os.path.join(args.release, path.strip("\\/").replace("\\", "/"), name)
-            if os.path.isfile(full):
-                z.write(full, "/".join(x for x in (path.strip("\\/").replace("\\", "/"), name) if x))
+            folder = path.strip("\\/").replace("\\", "/")
+            if os.path.isfile(os.path.join(args.release, folder, name)):
+                z.write(os.path.join(args.release, folder, name), "/".join(x for x in (folder, name) if x))
     return buf.getvalue()
 
 
@@ -76,8 +76,8 @@ def parse_multipart(body, content_type):
         filename = re.search(rb'filename="([^"]*)"', head)
         if not name:
             continue
-        if filename is None or value.endswith(b"\r\n"):
-            value = value[:-2] if value.endswith(b"\r\n") else value
+        if value.endswith(b"\r\n"):
+            value = value[:-2]
         fields[name.group(1).decode()] = (value, filename.group(1).decode() if filename else None)
     return fields
 

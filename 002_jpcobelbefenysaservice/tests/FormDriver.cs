@@ -117,9 +117,7 @@ namespace YsaServiceClient.Tests
         /// <summary>The application folder as the installer (stubs/install-ysa.sh) lays it down.</summary>
         public static void Install()
         {
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (!Directory.Exists(Path.Combine(dir, "stubs"))) dir = Path.GetDirectoryName(dir.TrimEnd('/'));
-            var p = Process.Start(new ProcessStartInfo("sh", "\"" + Path.Combine(dir, "stubs", "install-ysa.sh") + "\" \"" + YsaProperty.V_SC_CFG_DIR_APPLICATION + "\"") { UseShellExecute = false });
+            var p = Process.Start(new ProcessStartInfo("sh", "\"" + Path.Combine(ServerStub.RepoRoot, "stubs", "install-ysa.sh") + "\" \"" + YsaProperty.V_SC_CFG_DIR_APPLICATION + "\"") { UseShellExecute = false });
             p.WaitForExit();
             if (p.ExitCode != 0) throw new Exception("install-ysa.sh failed");
         }
