@@ -45,7 +45,7 @@ Partial Class InterfaceUpdate
         Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
         Me.TableLayoutPanel1.RowCount = 1
         Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
-        Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 27)
+        Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 31)
         Me.TableLayoutPanel1.TabIndex = 0
         '
         'OK_Button
@@ -53,7 +53,7 @@ Partial Class InterfaceUpdate
         Me.OK_Button.Anchor = System.Windows.Forms.AnchorStyles.None
         Me.OK_Button.Location = New System.Drawing.Point(3, 3)
         Me.OK_Button.Name = "OK_Button"
-        Me.OK_Button.Size = New System.Drawing.Size(67, 21)
+        Me.OK_Button.Size = New System.Drawing.Size(67, 25)
         Me.OK_Button.TabIndex = 0
         Me.OK_Button.Tag = "000023"
         Me.OK_Button.Text = "次へ"
@@ -64,7 +64,7 @@ Partial Class InterfaceUpdate
         Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.Cancel_Button.Location = New System.Drawing.Point(76, 3)
         Me.Cancel_Button.Name = "Cancel_Button"
-        Me.Cancel_Button.Size = New System.Drawing.Size(67, 21)
+        Me.Cancel_Button.Size = New System.Drawing.Size(67, 25)
         Me.Cancel_Button.TabIndex = 1
         Me.Cancel_Button.Tag = "000027"
         Me.Cancel_Button.Text = "終了"

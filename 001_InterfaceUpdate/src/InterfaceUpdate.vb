@@ -320,6 +320,8 @@ Public Class InterfaceUpdate
 
             FlashBuffClear(&HFF)
 
+            g_Address = Address And &HFFFFFF00
+
         End If
 
         Dim offStart As Integer

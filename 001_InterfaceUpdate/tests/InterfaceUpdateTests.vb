@@ -195,9 +195,9 @@ Public Class InterfaceUpdateTests
         Dim c As Byte() = Enumerable.Range(&H41, 16).Select(Function(i) CByte(i)).ToArray()
         FormDriver.WriteIni(Firmware("pages.mot",
                                      FormDriver.SRecord(0, 0, Encoding.ASCII.GetBytes("pages")),
+                                     FormDriver.SRecord(3, &H300UI, c),
                                      FormDriver.SRecord(1, &HF8UI, a),
                                      FormDriver.SRecord(2, &H110UI, b),
-                                     FormDriver.SRecord(3, &H300UI, c),
                                      FormDriver.SRecord(7, 0, New Byte() {})), "01.10")
 
         FormDriver.RunScenario(NameOf(UpdateNow))
