@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -21,6 +22,10 @@ namespace YsaServiceClient.Tests
             // A fresh start of the client: nothing read yet, no lock held by an earlier start here.
             YsadUtil.serialNo = "";
             if (YsaLockUtil.ServiceClient != null) YsaLockUtil.clear();
+            // Lock files left open by lock items that a later init replaced (an earlier start in
+            // this process) are closed only when those items are finalized.
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
         }
 
         [Fact]

@@ -23,6 +23,8 @@ namespace YsaServiceClient.Tests
         public UpdateTests()
         {
             FormDriver.Install();
+            // The client's start (YsaApplication.init) makes its tmp folder before any login.
+            Directory.CreateDirectory(YsaProperty.V_SC_CFG_DIR_TMP);
             File.Delete(YsaProperty.V_SC_CFG_FILE_INFO_MODULE);
         }
 
