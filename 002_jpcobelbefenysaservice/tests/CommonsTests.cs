@@ -33,12 +33,25 @@ namespace YsaServiceClient.Tests
         public void CsvUtilTakesTheLastYsassDLineAndSkipsComments()
         {
             string csv = Path.Combine(dir, "version.csv");
-            File.WriteAllText(csv, "#YSASS-D,0.0.1\nYSASS-D,1.0.0\nOTHER,9.9.9\nYSASS-D,1.2.3\n");
+            File.WriteAllText(csv, "#YSASS-D,0.0.1\n\nYSASS-D,1.0.0\nOTHER,9.9.9\nYSASS-D,1.2.3\n");
             Assert.Equal("1.2.3", CsvUtil.ReadCsv(csv));
 
             File.WriteAllText(csv, "OTHER,9.9.9\n");
             Assert.Equal("", CsvUtil.ReadCsv(csv));
             Assert.Equal("", CsvUtil.ReadCsv(Path.Combine(dir, "missing.csv")));
+        }
+
+        [Fact]
+        public void ALockHeldByAnotherLockItemIsNotTakenAgain()
+        {
+            string file = Path.Combine(dir, "sc.lck");
+            var first = new YsaLockItem(file);
+            var second = new YsaLockItem(file);
+            Assert.False(first.doLock());
+            Assert.True(second.doLock());
+            Assert.True(first.unLock());
+            Assert.False(second.doLock());
+            second.unLock();
         }
 
         [Fact]

@@ -7,6 +7,7 @@ using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using jp.co.belbefen.ysa.service.client;
+using jp.co.belbefen.ysa.service.commons.sys;
 
 namespace YsaServiceClient.Tests
 {
@@ -26,9 +27,14 @@ namespace YsaServiceClient.Tests
             return this;
         }
 
-        /// <summary>Runs the client's start (Main) until it ends.</summary>
+        /// <summary>Runs the client's start (Main) until it ends, as a new process: no lock held.</summary>
         public void RunProgram()
         {
+            if (YsaLockUtil.ServiceClient != null) YsaLockUtil.clear();
+            // Lock files left open by lock items that a later init replaced (an earlier start in
+            // this process) are closed only when those items are finalized.
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
             Run(() => typeof(YsaApplication).Assembly.EntryPoint.Invoke(null, null));
         }
 

@@ -19,13 +19,8 @@ namespace YsaServiceClient.Tests
         public LoginFormTests()
         {
             FormDriver.Install();
-            // A fresh start of the client: nothing read yet, no lock held by an earlier start here.
+            // A fresh start of the client: nothing read yet.
             YsadUtil.serialNo = "";
-            if (YsaLockUtil.ServiceClient != null) YsaLockUtil.clear();
-            // Lock files left open by lock items that a later init replaced (an earlier start in
-            // this process) are closed only when those items are finalized.
-            GC.Collect();
-            GC.WaitForPendingFinalizers();
         }
 
         [Fact]

@@ -1,6 +1,9 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
+using System.Text;
 using System.Threading;
 using System.Xml;
 using jp.co.belbefen.ysa.service.client;
@@ -12,7 +15,8 @@ using Xunit;
 namespace YsaServiceClient.Tests
 {
     /// <summary>
-    /// The rules the update rests on: the module diff list and the download's file name check.
+    /// The rules the update and the relay rest on: the module diff list, the forms sent and the
+    /// download's file name check.
     /// </summary>
     public class NetRulesTests : IDisposable
     {
@@ -53,31 +57,90 @@ namespace YsaServiceClient.Tests
             Assert.Equal("missing.txt", files[1].SelectSingleNode("file-name").InnerText);
         }
 
-        /// <summary>Serves one download whose Content-Disposition names the given file.</summary>
-        private static string Download(string fileName, string outputPath)
+        /// <summary>
+        /// Serves the requests that call makes to the URL it is given, answering each with answer;
+        /// returns each request's Content-Type and body.
+        /// </summary>
+        private static List<string> Serve(Action<HttpListenerResponse> answer, Action<string> call)
         {
             string url = "http://127.0.0.1:" + (ServerStub.Port + 1) + "/";
+            var requests = new List<string>();
             using (var listener = new HttpListener())
             {
                 listener.Prefixes.Add(url);
                 listener.Start();
                 var serve = new Thread(() =>
                 {
-                    HttpListenerContext ctx = listener.GetContext();
-                    ctx.Request.InputStream.CopyTo(Stream.Null);
-                    ctx.Response.ContentType = "application/octet-stream";
-                    ctx.Response.AddHeader("Content-Disposition", "attachment; filename=\"" + fileName + "\"");
-                    byte[] body = { 1, 2, 3 };
-                    ctx.Response.OutputStream.Write(body, 0, body.Length);
-                    ctx.Response.Close();
+                    try
+                    {
+                        while (true)
+                        {
+                            HttpListenerContext ctx = listener.GetContext();
+                            using (var reader = new StreamReader(ctx.Request.InputStream, Encoding.UTF8))
+                            {
+                                requests.Add(ctx.Request.ContentType + "\n" + reader.ReadToEnd());
+                            }
+                            answer(ctx.Response);
+                            ctx.Response.Close();
+                        }
+                    }
+                    catch (Exception) { }
                 });
                 serve.Start();
-                var form = new HttpFormItemCollection();
-                form.AddStringValue("requestXml", "<x/>");
-                string saved = new HttpSsoMessaging(YsaApplication.getUpdateConnection()).sendMultiFormAndSaveResponse(url, form, outputPath);
-                serve.Join();
-                return saved;
+                call(url);
+                listener.Stop();
+                serve.Join(5000);
             }
+            return requests;
+        }
+
+        /// <summary>Serves one download whose Content-Disposition names the given file.</summary>
+        private static string Download(string fileName, string outputPath)
+        {
+            string saved = null;
+            var form = new HttpFormItemCollection();
+            form.AddStringValue("requestXml", "<x/>");
+            Serve(res =>
+            {
+                res.ContentType = "application/octet-stream";
+                res.AddHeader("Content-Disposition", "attachment; filename=\"" + fileName + "\"");
+                res.OutputStream.Write(new byte[] { 1, 2, 3 }, 0, 3);
+            }, url => saved = new HttpSsoMessaging(YsaApplication.getUpdateConnection()).sendMultiFormAndSaveResponse(url, form, outputPath));
+            return saved;
+        }
+
+        private static void AnswerOk(HttpListenerResponse res)
+        {
+            res.ContentType = "text/html";
+            res.OutputStream.Write(Encoding.UTF8.GetBytes("ok"), 0, 2);
+        }
+
+        [Fact]
+        public void AMultipartFormEndsEveryPartWithALineBreak()
+        {
+            string file = Path.Combine(dir, "a.txt");
+            File.WriteAllText(file, "DATA");
+            var form = new HttpFormItemCollection();
+            form.AddFileValue("uploadFile", file);
+            form.AddStringValue("requestXml", "<x/>");
+            List<string> sent = Serve(AnswerOk, url => new HttpSsoMessaging(YsaApplication.getUpdateConnection()).sendMultiFormAndGetMessage(url, form));
+
+            string boundary = sent.Single().Split('\n')[0].Split(new[] { "boundary=" }, StringSplitOptions.None)[1];
+            Assert.Equal("--" + boundary + "\r\nContent-Disposition: form-data; name=\"uploadFile\"; filename=\"a.txt\"\r\n" +
+                         "Content-Type: application/octet-stream\r\nContent-Transfer-Encoding: binary\r\n\r\nDATA\r\n" +
+                         "--" + boundary + "\r\nContent-Disposition: form-data; name=\"requestXml\"\r\n\r\n<x/>\r\n" +
+                         "--" + boundary + "--\r\n", sent.Single().Substring(sent.Single().IndexOf('\n') + 1));
+        }
+
+        [Fact]
+        public void AFormToAUrlNotInCanonicalFormIsPostedOnce()
+        {
+            var form = new HttpFormItemCollection();
+            form.AddStringValue("k", "v");
+            string answer = null;
+            List<string> sent = Serve(AnswerOk, url => answer = new HttpSsoMessaging(YsaApplication.getUpdateConnection()).sendFormAndGetMessage(url.Replace("http:", "HTTP:"), form));
+            Assert.Equal("ok", answer);
+            Assert.Single(sent);
         }
 
         [Fact]

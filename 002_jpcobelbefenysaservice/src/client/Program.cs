@@ -21,7 +21,8 @@ namespace jp.co.belbefen.ysa.service.client
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
 
-            YsaApplication.init();
+            // Another running client holds the lock: this one does not start.
+            if (!YsaApplication.init()) return;
             YsaNetworkServiceWatcher.start();
             Application.Run(new LoginForm2());
             YsaApplication.clean();

@@ -51,8 +51,8 @@ namespace jp.co.belbefen.ysa.service.client
             ILog logger = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
 
             initYSAD();
-            initCultures();
-            initLock();
+            if (!initCultures()) return false;
+            if (!initLock()) return false;
             initUserCache();
 
             if (!Directory.Exists(YsaProperty.V_SC_CFG_DIR_TMP))
@@ -105,7 +105,8 @@ namespace jp.co.belbefen.ysa.service.client
                                   YsaProperty.V_SC_CFG_FILE_LOCK_SC,
                                   YsaProperty.V_SC_CFG_FILE_LOCK_NET)) return false;
 
-            YsaLockUtil.ServiceClient.doLock();
+            // doLock is true when another client holds the lock already.
+            if (YsaLockUtil.ServiceClient.doLock()) return false;
             return true;
         }
 

@@ -212,15 +212,17 @@ namespace jp.co.belbefen.ysa.service.client.forms2
                             // エラーメッセージ送信(送り先として最新情報は解決済みであることを知らせるため）
                             service.sendErrorMessage(userBox.Text, passwordBox.Text, YsadUtil.serialNo, "Loop Update Service!");
                         }
-                        var progressForm = new ProgressForm(userBox.Text, passwordBox.Text, YsadUtil.serialNo);
-                        // Any dialog result other than OK restarts the client and closes this
-                        // form, so the steps below are skipped.
-                        if (progressForm.ShowDialog() != DialogResult.OK)
+                        using (var progressForm = new ProgressForm(userBox.Text, passwordBox.Text, YsadUtil.serialNo))
                         {
-                            YsaApplication.restartYsaClient();
+                            // Any dialog result other than OK restarts the client and closes this
+                            // form, so the steps below are skipped.
+                            if (progressForm.ShowDialog() != DialogResult.OK)
+                            {
+                                YsaApplication.restartYsaClient();
 
-                            loginFormClose();
-                            return;
+                                loginFormClose();
+                                return;
+                            }
                         }
                         // The form is shown again so that a missing licence file leaves the user
                         // on the login screen.

@@ -106,10 +106,10 @@ namespace jp.co.belbefen.ysa.service.client.messaging
                     if (request.system.uploadFile != null && !request.system.uploadFile.Equals("")) {
                         formCol.AddFileValue(DEF_REQUEST_UPLOAD_FORM_NAME, request.system.uploadFile);
                     }
-                    // Path.GetDirectoryName returns null for a bare root or empty path, which
-                    // makes Directory.Exists false and CreateDirectory throw into the catch block.
-                    if (!Directory.Exists(Path.GetDirectoryName(request.system.downloadPath))) {
-                        Directory.CreateDirectory(Path.GetDirectoryName(request.system.downloadPath));
+                    // The folder of the full path, so a bare file name is taken in the current
+                    // folder. An empty path throws into the catch block.
+                    if (!Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(request.system.downloadPath)))) {
+                        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(request.system.downloadPath)));
                     }
                     String msgResponse;
                     YsaMessageResponse res = null;

@@ -81,6 +81,8 @@ namespace jp.co.belbefen.ysa.service.client.messaging
             }
 
             Thread thread = new Thread(new ThreadStart(batch.SendMessageThread));
+            // Threads of earlier ticks that have ended are dropped, so the list stays small.
+            threads.RemoveAll(t => !t.IsAlive);
             threads.Add(thread);
             thread.Start();
         }
@@ -199,8 +201,9 @@ namespace jp.co.belbefen.ysa.service.client.messaging
                     File.Delete(messageFile);
                 }
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
+                logger.Error("SendMessage error: " + messageFile, ex);
                 return false;
             }
             logger.Info("SendMessage.end");

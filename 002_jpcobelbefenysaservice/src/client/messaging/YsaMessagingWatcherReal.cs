@@ -132,6 +132,7 @@ namespace jp.co.belbefen.ysa.service.client.messaging
             }
             catch (System.Exception ex)
             {
+                logger.Error("sendMessage error: " + fileName, ex);
                 deleteMessage(fileName);
             }
         }

@@ -47,9 +47,8 @@ namespace jp.co.belbefen.ysa.service.client.net {
         }
         //フォーム送信時の終了記号のみの部分
         private long writeEOF(Stream st, System.Text.Encoding enc, string boundary) {
-            // The closing delimiter starts with CRLF because writeFile ends its content without
-            // one. After a string part this adds an extra blank line to that part's value.
-            string str = "\r\n--" + boundary + "--\r\n";
+            // Every part ends its content with CRLF, so the closing delimiter follows directly.
+            string str = "--" + boundary + "--\r\n";
             byte[] b = enc.GetBytes(str);
             st.Write(b, 0, b.Length);
             return b.Length;
@@ -92,7 +91,10 @@ namespace jp.co.belbefen.ysa.service.client.net {
                 ret += bW.Length;
                 fs.Close();
             }
-            return ret;
+            // The content ends with CRLF, so the next delimiter starts a line of its own.
+            b = enc.GetBytes("\r\n");
+            st.Write(b, 0, b.Length);
+            return ret + b.Length;
         }
 
         public long writeHttpRequestStreamForMultiForm(HttpWebRequest webreq, System.Text.Encoding enc) {
@@ -104,15 +106,15 @@ namespace jp.co.belbefen.ysa.service.client.net {
             webreq.Method = "POST";
             webreq.ContentType = "multipart/form-data; boundary=" + boundary;
 
-            //POSTデータ書き込みストリームを取得する。
-            Stream st = webreq.GetRequestStream();
-
             long totalSend = 0;
-            foreach (HttpFormItem item in this) {
-                totalSend += writeRequestStream(item, st, enc, boundary);
+            //POSTデータ書き込みストリームを取得する。
+            using (Stream st = webreq.GetRequestStream()) {
+                foreach (HttpFormItem item in this) {
+                    totalSend += writeRequestStream(item, st, enc, boundary);
+                }
+                totalSend += writeEOF(st, enc, boundary);
+                st.Close();
             }
-            totalSend += writeEOF(st, enc, boundary);
-            st.Close();
             return totalSend;
         }
         public bool writeHttpRequestStreamForForm(HttpWebRequest webreq, System.Text.Encoding enc) {

@@ -152,8 +152,9 @@ namespace jp.co.belbefen.ysa.service.client.net {
                 // Concatenating with "" turns a null ResponseUri into "" instead of throwing.
                 string resUrl = "" + webres.ResponseUri;
                 // After an automatic redirect, the same form is posted again to the final URL.
-                // This recurses until the response URI equals the requested URL string exactly.
-                if (!url.Equals(resUrl)) {
+                // This recurses until the response URI equals the requested URI; both are compared
+                // in canonical form, so "HTTP://Host:80/a" equals "http://host/a".
+                if (!webreq.RequestUri.Equals(webres.ResponseUri)) {
                     // The body of the redirected response is read only so it can be logged, and is
                     // then thrown away.
                     string str = readTextStream(webres);

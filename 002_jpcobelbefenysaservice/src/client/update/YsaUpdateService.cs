@@ -91,6 +91,7 @@ namespace jp.co.belbefen.ysa.service.client.update
                 catch (Exception e)
                 {
                     //止める必要がないので続行
+                    logger.Error("backup not restored: " + fileName, e);
                 }
             }
 
@@ -416,36 +417,37 @@ namespace jp.co.belbefen.ysa.service.client.update
                 //親を求める
                 applicationDir = System.IO.Directory.GetParent(directory).FullName;
 
-                ZipFile zip = new ZipFile(zipFileName);
-
-                zip.ExtractExistingFile = ExtractExistingFileAction.InvokeExtractProgressEvent;
-
-                foreach (ZipEntry e in zip.Entries)
+                using (ZipFile zip = new ZipFile(zipFileName))
                 {
+                    zip.ExtractExistingFile = ExtractExistingFileAction.InvokeExtractProgressEvent;
+
+                    foreach (ZipEntry e in zip.Entries)
+                    {
                     
-                    //親を求める
-                    targetPath = System.IO.Path.Combine(applicationDir, e.FileName);
-                    if (!isInsideDirectory(applicationDir, targetPath))
-                    {
-                        throw new Exception("invalid zip entry path: " + e.FileName);
-                    }
-                    bkFile = targetPath + ".sabk";
+                        //親を求める
+                        targetPath = System.IO.Path.Combine(applicationDir, e.FileName);
+                        if (!isInsideDirectory(applicationDir, targetPath))
+                        {
+                            throw new Exception("invalid zip entry path: " + e.FileName);
+                        }
+                        bkFile = targetPath + ".sabk";
 
-                    //バックアップファイルが存在していた場合
-                    if (File.Exists(bkFile))
-                    {
-                        File.Delete(bkFile);
-                    }
+                        //バックアップファイルが存在していた場合
+                        if (File.Exists(bkFile))
+                        {
+                            File.Delete(bkFile);
+                        }
 
-                    //元ファイルが存在した場合
-                    if (File.Exists(targetPath))
-                    {
-                        //旧ファイル名をバックアップにチェンジ
-                        File.Move(targetPath, bkFile);
-                    }
+                        //元ファイルが存在した場合
+                        if (File.Exists(targetPath))
+                        {
+                            //旧ファイル名をバックアップにチェンジ
+                            File.Move(targetPath, bkFile);
+                        }
 
-                    e.Extract(applicationDir);
+                        e.Extract(applicationDir);
                     
+                    }
                 }
 
             	//Update完了
@@ -462,6 +464,9 @@ namespace jp.co.belbefen.ysa.service.client.update
             }
             catch(Exception e)
             {
+                //失敗したので、削除したファイルてをつける
+                // Restored first, as the report below can fail too.
+                repairBackup();
 
                 YsaUpdateService.logger.Debug(e.StackTrace);
                 sendErrorMessage(userId, userPass, serialNo, "doUpdate.error and reairBackup",
@@ -470,12 +475,10 @@ namespace jp.co.belbefen.ysa.service.client.update
                                         ("bkFile:" + bkFile));
 
 
-                //失敗したので、削除したファイルてをつける
                 MessageBox.Show(YsaRes.M_UP_UPDATE_FAILD,
                                 YsaRes.M_Confirmation,
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Error);
-                repairBackup();
                 updateConnection.progress(100, "Step 5/5");
                 
                 return YsaUpdateServiceResult.CONTINUE;
@@ -504,6 +507,7 @@ namespace jp.co.belbefen.ysa.service.client.update
             sb.AppendFormat("role in Administrators :{0}\n", wp.IsInRole(WindowsBuiltInRole.Administrator));
             sb.AppendFormat("role in PowerUser：{0}\n", wp.IsInRole(WindowsBuiltInRole.PowerUser));
             sb.AppendFormat("role in User：{0}\n", wp.IsInRole(WindowsBuiltInRole.User));
+            wi.Dispose();
 
             foreach (String s in msg)
             {

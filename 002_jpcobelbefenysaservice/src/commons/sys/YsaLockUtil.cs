@@ -62,7 +62,7 @@ namespace jp.co.belbefen.ysa.service.commons.sys
         /// <summary>
         ///ロック
         /// </summary>
-        /// <returns></returns>
+        /// <returns>false when the lock was taken, true when it is held already or failed</returns>
         public bool doLock()
         {
             try
@@ -70,8 +70,9 @@ namespace jp.co.belbefen.ysa.service.commons.sys
                 if (!isLocked())
                 {
                     this.lockSteam = new FileStream(this.lockFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None);
+                    return false;
                 }
-                return false;
+                return true;
             }
             catch (System.Exception)
             {

@@ -31,8 +31,9 @@ namespace jp.co.belbefen.ysa.service.commons.utils
 				while(!reader.EndOfStream){
 
               		String line = reader.ReadLine();
-					// An empty line throws here, and a YSASS-D line without a comma throws at the
-					// index below; both end in the catch and return "".
+					// An empty line is skipped. A YSASS-D line without a comma throws at the index
+					// below, ends in the catch and returns "".
+					if(line.Length == 0) continue;
 					switch(line[0]){
 						case COMMENT:
 							break;
@@ -54,6 +55,7 @@ namespace jp.co.belbefen.ysa.service.commons.utils
 				logger.Debug("★★★★★★sadVersion:" + version + ":★★★★★★");
 			}
 			catch(Exception er){
+				if(reader != null) reader.Close();
 				logger.Debug(er);
 				logger.Debug(@"ファイルオープン失敗:");
 				return @"";

@@ -13,15 +13,17 @@ namespace jp.co.belbefen.ysa.service.commons.utils
             try
             {
                 //" UTF-8 "で保存
-                XmlTextWriter tw 
-                        = new XmlTextWriter(savepath, System.Text.Encoding.GetEncoding("UTF-8"));
-                tw.Formatting = Formatting.Indented;
-                tw.Indentation = 1;
-                tw.IndentChar = '\t';
+                using (XmlTextWriter tw 
+                        = new XmlTextWriter(savepath, System.Text.Encoding.GetEncoding("UTF-8")))
+                {
+                    tw.Formatting = Formatting.Indented;
+                    tw.Indentation = 1;
+                    tw.IndentChar = '\t';
 
-                //保存
-                dom.Save(tw);
-                tw.Close();
+                    //保存
+                    dom.Save(tw);
+                    tw.Close();
+                }
 
                 return true;
             }

@@ -139,6 +139,7 @@ namespace jp.co.belbefen.ysa.service.client.update.action
                             principal.IsInRole(WindowsBuiltInRole.PowerUser));
          　 sb.AppendFormat("role in User：{0}\n",
                             principal.IsInRole(WindowsBuiltInRole.User));
+            id.Dispose();
             sb.Append("]]></user-info>");
 	        req.paramXml = sb.ToString();
 
@@ -276,32 +277,34 @@ namespace jp.co.belbefen.ysa.service.client.update.action
             }
 
             //  zip解凍
-            ZipFile zip = new ZipFile(downloadFile);
-	        logger.Debug("doDUF050 download : " + downloadFile);
-            zip.ExtractExistingFile = ExtractExistingFileAction.OverwriteSilently;
-            String tmpExtracDir = YsaProperty.V_SC_CFG_DIR_COMPANY;
-
-            // 展開先フォルダ外を指すエントリを含む場合は解凍しない
-            String extractBaseDir = Path.GetFullPath(
-                    String.IsNullOrEmpty(tmpExtracDir) ? "." : tmpExtracDir);
-            String extractBasePrefix = extractBaseDir.EndsWith(
-                    Path.DirectorySeparatorChar.ToString())
-                    ? extractBaseDir
-                    : extractBaseDir + Path.DirectorySeparatorChar;
-            foreach (ZipEntry entry in zip)
+            using (ZipFile zip = new ZipFile(downloadFile))
             {
-                String entryPath = Path.GetFullPath(
-                        Path.Combine(extractBaseDir, entry.FileName));
-                if (!entryPath.StartsWith(extractBasePrefix, StringComparison.OrdinalIgnoreCase)
-                    && !entryPath.Equals(extractBaseDir, StringComparison.OrdinalIgnoreCase))
+                logger.Debug("doDUF050 download : " + downloadFile);
+                zip.ExtractExistingFile = ExtractExistingFileAction.OverwriteSilently;
+                String tmpExtracDir = YsaProperty.V_SC_CFG_DIR_COMPANY;
+
+                // 展開先フォルダ外を指すエントリを含む場合は解凍しない
+                String extractBaseDir = Path.GetFullPath(
+                        String.IsNullOrEmpty(tmpExtracDir) ? "." : tmpExtracDir);
+                String extractBasePrefix = extractBaseDir.EndsWith(
+                        Path.DirectorySeparatorChar.ToString())
+                        ? extractBaseDir
+                        : extractBaseDir + Path.DirectorySeparatorChar;
+                foreach (ZipEntry entry in zip)
                 {
-                    logger.Info("doDUF050 invalid entry path : " + entry.FileName);
-                    return false;
+                    String entryPath = Path.GetFullPath(
+                            Path.Combine(extractBaseDir, entry.FileName));
+                    if (!entryPath.StartsWith(extractBasePrefix, StringComparison.OrdinalIgnoreCase)
+                        && !entryPath.Equals(extractBaseDir, StringComparison.OrdinalIgnoreCase))
+                    {
+                        logger.Info("doDUF050 invalid entry path : " + entry.FileName);
+                        return false;
+                    }
                 }
-            }
             
-            // 解凍
-            zip.ExtractAll(tmpExtracDir, ExtractExistingFileAction.OverwriteSilently);
+                // 解凍
+                zip.ExtractAll(tmpExtracDir, ExtractExistingFileAction.OverwriteSilently);
+            }
 
             return true;
 	      }

@@ -32,6 +32,7 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         /// <param name="serialNo">システム装置の装置USB製造番号を渡すことを要求する。</param>
         public YsaUpdateMessageRequest(String serialNo)
         {
+            this.serialNo = serialNo;
             //DATAGRAMクラスのデータがXMLの表記でDom[xmlDomDoc]に格納される。
             dom = new XmlDocument();
 
@@ -68,6 +69,7 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
             // The OS version is read once at construction and stored as win-ver; later changes are
             // not reflected.
             String OS_VER = OsUtil.getVertion();
+            this.serialNo = serialNo;
             //DATAGRAMクラスのデータがXMLの表記でDom[xmlDomDoc]に格納される。
             dom = new XmlDocument();
             dom.LoadXml(@"<?xml version=""1.0"" encoding=""UTF-8""?><YsaUpdateRequest></YsaUpdateRequest>");
@@ -109,8 +111,9 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         {
 
             XmlNode child = dom.SelectSingleNode("/YsaUpdateRequest/request/system");
-            // buildXml runs on every toXml call against the same system node, so repeated calls
-            // build into a node already filled by the previous call.
+            // buildXml runs on every toXml call against the same system node, so the node is
+            // emptied first and a repeated call builds the same entries once.
+            child.RemoveAll();
             system.buildXml(dom, child);
             if (paramXml != "")
             {
