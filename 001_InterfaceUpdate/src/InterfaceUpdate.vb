@@ -98,6 +98,7 @@ Public Class InterfaceUpdate
                 ' closes it.
                 Select Case dia.DialogResult
                     Case DialogResult.Retry
+                        sr.Close()
                         Exit Sub
                     Case DialogResult.OK
                         Dim dia2 As New FormUpdate()
@@ -164,13 +165,17 @@ Public Class InterfaceUpdate
                                 MessageBox.Show(ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                 Me.Close()
                                 Exit Sub
+                            Finally
+                                sr.Close()
                             End Try
                         Else
+                            sr.Close()
                             OK_Button.Enabled = True
                             Cancel_Button.Enabled = True
                             dia2.Close()
                         End If
                     Case Else
+                        sr.Close()
                         HID_CP2110_Close(g_devID)
                         g_devID = 0
                         Me.Close()
@@ -347,11 +352,12 @@ Public Class InterfaceUpdate
             Len = offDataLen
         End If
 
-        ' More than 16 bytes marks the whole page. Otherwise only the block of Address is marked.
+        ' More than 16 bytes marks the whole page. Otherwise the blocks of its first and last byte
+        ' are marked: 16 bytes from &H08 reach into the block at &H10.
         If (&H10 < Len) Then
             g_Bits = g_Bits Or &HFFFF
         Else
-            g_Bits = g_Bits Or Adr2Bit(Address And &HF0)
+            g_Bits = g_Bits Or Adr2Bit(Address And &HF0) Or Adr2Bit((Address + Len - 1) And &HF0)
         End If
 
         ' Any upper-page bit flushes the lower page and moves the upper page down, with its bits,

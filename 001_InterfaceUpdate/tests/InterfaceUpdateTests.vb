@@ -193,11 +193,13 @@ Public Class InterfaceUpdateTests
         Dim a As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
         Dim b As Byte() = Enumerable.Range(&H21, 16).Select(Function(i) CByte(i)).ToArray()
         Dim c As Byte() = Enumerable.Range(&H41, 16).Select(Function(i) CByte(i)).ToArray()
+        Dim d As Byte() = Enumerable.Range(&H61, 16).Select(Function(i) CByte(i)).ToArray()
         FormDriver.WriteIni(Firmware("pages.mot",
                                      FormDriver.SRecord(0, 0, Encoding.ASCII.GetBytes("pages")),
                                      FormDriver.SRecord(3, &H300UI, c),
                                      FormDriver.SRecord(1, &HF8UI, a),
                                      FormDriver.SRecord(2, &H110UI, b),
+                                     FormDriver.SRecord(1, &H408UI, d),
                                      FormDriver.SRecord(7, 0, New Byte() {})), "01.10")
 
         FormDriver.RunScenario(NameOf(UpdateNow))
@@ -206,6 +208,8 @@ Public Class InterfaceUpdateTests
         Assert.Equal(a, image.Skip(&HF8).Take(16).ToArray())
         Assert.Equal(b, image.Skip(&H110).Take(16).ToArray())
         Assert.Equal(c, image.Skip(&H300).Take(16).ToArray())
+        ' Alone in its page and across two blocks: both blocks are written.
+        Assert.Equal(d, image.Skip(&H408).Take(16).ToArray())
         ' The page at &H100 holds two records and is written whole: its other bytes are erased.
         Assert.All(image.Skip(&H108).Take(8), Sub(x) Assert.Equal(&HFF, x))
         Assert.All(image.Skip(&H120).Take(&HE0), Sub(x) Assert.Equal(&HFF, x))
