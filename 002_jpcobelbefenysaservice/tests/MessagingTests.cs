@@ -62,6 +62,9 @@ namespace YsaServiceClient.Tests
         {
             string d2c = YsaProperty.V_SC_CFG_DIR_MSG_REAL_D2C, c2d = YsaProperty.V_SC_CFG_DIR_MSG_REAL_C2D;
             string downloads = ServerStub.TempDir("downloads");
+            // No answer left by an earlier, failed run.
+            File.Delete(Path.Combine(c2d, "r1.msg"));
+            File.Delete(Path.Combine(c2d, "r2.msg"));
             using (var server = new ServerStub())
             {
                 File.WriteAllText(Path.Combine(server.Data, "REPORT.csv"), "a,b\n");
@@ -87,6 +90,7 @@ namespace YsaServiceClient.Tests
         public void BatchKeepsAFailedRequestForTheNextCycleAndDropsAnUnreadableOne()
         {
             string d2c = YsaProperty.V_SC_CFG_DIR_MSG_BATCH_D2C, c2d = YsaProperty.V_SC_CFG_DIR_MSG_BATCH_C2D;
+            File.Delete(Path.Combine(c2d, "b1.msg"));
             using (var server = new ServerStub())
             {
                 server.Stop();
