@@ -67,9 +67,9 @@ namespace YsaServiceClient.Tests
                 serial = FormDriver.Find<Label>(f, "serialLabel").Text;
                 lockedWhileOpen = YsaLockUtil.ServiceClient.isLocked();
                 f.ActiveControl = FormDriver.Find<TextBox>(f, "userBox");
-                FormDriver.Call(f, "Form1_KeyDown", f, new KeyEventArgs(Keys.Return));
+                FormDriver.Call(f, "LoginForm2_KeyDown", f, new KeyEventArgs(Keys.Return));
                 afterEnter = f.ActiveControl.Name;
-                FormDriver.Call(f, "Form1_KeyDown", f, new KeyEventArgs(Keys.Return | Keys.Shift));
+                FormDriver.Call(f, "LoginForm2_KeyDown", f, new KeyEventArgs(Keys.Return | Keys.Shift));
                 afterShiftEnter = f.ActiveControl.Name;
                 FormDriver.Click("btnCancel")(f);
             });

@@ -42,7 +42,7 @@ namespace jp.co.belbefen.ysa.service.client.forms2
         {
             InitializeComponent();
 
-            // Needed so that Form1_KeyDown sees Enter before the focused control does.
+            // Needed so that LoginForm2_KeyDown sees Enter before the focused control does.
             this.KeyPreview = true;
 
             userBox.Text = setting.LastUserId;
@@ -75,19 +75,13 @@ namespace jp.co.belbefen.ysa.service.client.forms2
         /// </summary>
         public void initForm()
         {
-            var version = YsadUtil.sadVertion;
-            var split = new List<string>(version.Split('.'));
+            Text = YsaRes.W_TITLE + " version " + YsadUtil.sadVertion;
 
-            // Splitting and re-joining on '.' keeps the text as it is, e.g. "1.2.3" gives "...
-            // version 1.2.3".
-            Text = YsaRes.W_TITLE + " version " + string.Join(".", split.ToArray());
-
-            var assInfo = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location);
+            var versionInfo = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location);
             var sb = new StringBuilder();
-            string URL_SERVICE_ROOT = YsaProperty.V_URL_SERVICE_ROOT;
             // Any service root that does not contain the live host name gets the " [ Verify
             // Server] " prefix in the status strip.
-            if (!URL_SERVICE_ROOT.Contains("live-service.example"))
+            if (!YsaProperty.V_URL_SERVICE_ROOT.Contains("live-service.example"))
             {
                 // 検証用サーバー使用を明記
                 sb.Append(" [");
@@ -95,7 +89,7 @@ namespace jp.co.belbefen.ysa.service.client.forms2
                 sb.Append("] ");
             }
             sb.Append("Service version ");
-            sb.Append(assInfo.FileVersion);
+            sb.Append(versionInfo.FileVersion);
             this.statusStrip1.Items.Add(sb.ToString());
 
             this.lbSerial.Text = YsaRes.W_SERIAL_NO;
@@ -129,8 +123,7 @@ namespace jp.co.belbefen.ysa.service.client.forms2
                 // ネットワークに接続できない場合はエラーを表示して終了
                 if (!YsaApplication.getServiceConnection().IsNetworkAvailable())
                 {
-                    String message = YsaRes.M_NETWORK_IS_DISABLED;
-                    DialogResult dr = MessageBox.Show(message, YsaRes.W_DIRECT , MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    MessageBox.Show(YsaRes.M_NETWORK_IS_DISABLED, YsaRes.W_DIRECT , MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return;
                 }
 
@@ -193,8 +186,8 @@ namespace jp.co.belbefen.ysa.service.client.forms2
                 {
                     logger.Debug("YsaApplication.isUpdateStart()  : false");
                 }
-                var result2 = service.doUpdateCheck(userBox.Text, passwordBox.Text, YsadUtil.serialNo);
-                switch (result2)
+                var updateCheckResult = service.doUpdateCheck(userBox.Text, passwordBox.Text, YsadUtil.serialNo);
+                switch (updateCheckResult)
                 {
                     // 再起動処理
                     case YsaUpdateServiceResult.SHUTDOWN:
@@ -287,7 +280,7 @@ namespace jp.co.belbefen.ysa.service.client.forms2
         /// </summary>
         /// <param name="sender">(未使用)</param>
         /// <param name="e">イベント情報</param>
-        private void Form1_KeyDown(object sender, KeyEventArgs e)
+        private void LoginForm2_KeyDown(object sender, KeyEventArgs e)
         {
             if (e.KeyCode == Keys.Return)
             {
@@ -306,12 +299,12 @@ namespace jp.co.belbefen.ysa.service.client.forms2
         }
         #endregion
 
-        private void button1_Click(object sender, EventArgs e)
+        private void btnStart_Click(object sender, EventArgs e)
         {
             login();
         }
 
-        private void button2_Click(object sender, EventArgs e)
+        private void btnCancel_Click(object sender, EventArgs e)
         {
             loginFormClose();
         }
