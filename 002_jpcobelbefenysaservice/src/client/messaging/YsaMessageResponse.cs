@@ -16,17 +16,17 @@ namespace jp.co.belbefen.ysa.service.client.messaging {
         /// Copies the request's info and system blocks so the response echoes them back.
         /// </summary>
         public static YsaMessageResponse create(YsaMessageRequest req) {
-            YsaMessageResponse status = new YsaMessageResponse();
-            status.info = req.info;
-            status.system = req.system;
-            return status;
+            YsaMessageResponse res = new YsaMessageResponse();
+            res.info = req.info;
+            res.system = req.system;
+            return res;
         }
         public static YsaMessageResponse create(YsaMessageRequest req, String saveFile) {
-            YsaMessageResponse status = new YsaMessageResponse();
-            status.info = req.info;
-            status.system = req.system;
-            status.saveFile = saveFile;
-           return status;
+            YsaMessageResponse res = new YsaMessageResponse();
+            res.info = req.info;
+            res.system = req.system;
+            res.saveFile = saveFile;
+           return res;
         }
 
         /// <summary>

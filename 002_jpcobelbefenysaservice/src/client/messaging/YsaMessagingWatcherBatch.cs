@@ -133,10 +133,9 @@ namespace jp.co.belbefen.ysa.service.client.messaging
                     return;
                 }
 
-                string messageFile = fileName;
                 string responseFile = Path.Combine(this.saveFolder, Path.GetFileName(fileName));
 
-                sendMessageBatch(messageFile, responseFile);
+                sendMessageBatch(fileName, responseFile);
 
             }
             catch

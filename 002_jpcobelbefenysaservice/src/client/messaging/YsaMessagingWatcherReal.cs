@@ -122,10 +122,8 @@ namespace jp.co.belbefen.ysa.service.client.messaging
                     }
                 }
 
-                String msgFile = Path.Combine(watchFolder, fileName); 
-
                 String respOutFile = Path.Combine(saveFolder, fileName);
-                sendMessageReal(msgFile, respOutFile);
+                sendMessageReal(msgFileFull, respOutFile);
 
 
                 fileStatus.Add(msgFileFull, true);
@@ -221,8 +219,7 @@ namespace jp.co.belbefen.ysa.service.client.messaging
             // 監視対象、変更の種類、変更前のファイル名、変更後のファイル名を通知します。
             logger.Debug("OnRenamed");
 
-            WatcherChangeTypes wct = e.ChangeType;
-            if (wct == WatcherChangeTypes.Renamed)
+            if (e.ChangeType == WatcherChangeTypes.Renamed)
             {
                 logger.Debug("ファイル 「" + e.OldName + "」の名前が「" +
                        e.Name + "」に変更されました。");

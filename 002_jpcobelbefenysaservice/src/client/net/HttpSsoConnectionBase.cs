@@ -27,9 +27,9 @@ namespace jp.co.belbefen.ysa.service.client.net {
             return Dns.GetHostName();
         }
         public bool IsNetworkAvailable() {
-            int Desc;
+            int flags;
             // The connection-type flags are returned but not used.
-            return InternetGetConnectedState(out Desc, 0);
+            return InternetGetConnectedState(out flags, 0);
         }
         /// <summary>
         /// 使用可能なネットワークアダプタの取得
@@ -59,10 +59,8 @@ namespace jp.co.belbefen.ysa.service.client.net {
         public YsaNetworkInfo GetAvailableNetworkInfo() {
             // Returns the first usable adapter with an IP address, or null if none qualifies.
             List<SystemNetworkInfo> list = this.GetAvailableNetworkList();
-            SystemNetworkInfo ifo = null;
             foreach (SystemNetworkInfo info in list) {
-                ifo = info;
-                logger.Debug(ifo.toString());
+                logger.Debug(info.toString());
                 // ipアドレスが存在しない場合があるため、無い場合は処理しない。
                 if (info.IpAddress != null && !info.IpAddress.Equals("")) {
                     // IpAddress is already known to be non-null here; only PhysicalAddress adds a
@@ -70,8 +68,8 @@ namespace jp.co.belbefen.ysa.service.client.net {
                     if (info.IpAddress != null && info.PhysicalAddress != null) {
                         YsaNetworkInfo yInfo = new YsaNetworkInfo();
                         yInfo.ComputerName = GetLocalComputerName();
-                        yInfo.IpAddress = ifo.IpAddress;
-                        yInfo.PhysicalAddress = ifo.PhysicalAddress;
+                        yInfo.IpAddress = info.IpAddress;
+                        yInfo.PhysicalAddress = info.PhysicalAddress;
                         return yInfo;
                     }
                 }

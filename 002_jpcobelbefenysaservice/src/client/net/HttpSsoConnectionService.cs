@@ -34,9 +34,8 @@ namespace jp.co.belbefen.ysa.service.client.net
             try
             {
                 logger.Debug("isConnectServer");
-                String url = YsaProperty.URL_SERVICE_AUTH;
                 String result
-                            = httpSsoMessaging.sendFormAndGetMessage(url, null);
+                            = httpSsoMessaging.sendFormAndGetMessage(YsaProperty.URL_SERVICE_AUTH, null);
 
                 if (result.Contains("SMARTASSIST"))
                 {

@@ -20,16 +20,15 @@ namespace jp.co.belbefen.ysa.service.client.net {
         public override bool isConnectServer() {
             try {
                 logger.Debug("isConnectServer");
-                string index = YsaProperty.URL_UPDATE_AUTH;
                 // A null collection sends a plain GET.
-                string str = httpSsoMessaging.sendFormAndGetMessage(index, null);
+                string str = httpSsoMessaging.sendFormAndGetMessage(YsaProperty.URL_UPDATE_AUTH, null);
                 // The server counts as reachable only if the page contains this marker; any
                 // exception gives false.
                 if (str.Contains("SMARTASSIST")) {
                     return true;
                 }
-            } catch (Exception ioex) {
-                logger.Debug(ioex.ToString());
+            } catch (Exception ex) {
+                logger.Debug(ex.ToString());
             }
             return false;
         }

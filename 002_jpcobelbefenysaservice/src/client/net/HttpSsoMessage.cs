@@ -48,7 +48,7 @@ namespace jp.co.belbefen.ysa.service.client.net {
         //フォーム送信時の終了記号のみの部分
         private long writeEOF(Stream st, System.Text.Encoding enc, string boundary) {
             // Every part ends its content with CRLF, so the closing delimiter follows directly.
-            string str = "--" + boundary + "--\r\n";
+            string str = BH + boundary + BH + "\r\n";
             byte[] b = enc.GetBytes(str);
             st.Write(b, 0, b.Length);
             return b.Length;
@@ -167,8 +167,7 @@ namespace jp.co.belbefen.ysa.service.client.net {
         /// Factory method equivalent to the constructor.
         /// </summary>
         public static HttpFormItem create(ValueType type, string key, string value) {
-            HttpFormItem ins = new HttpFormItem(type, key, value);
-            return ins;
+            return new HttpFormItem(type, key, value);
         }
        
         public override string ToString() {
