@@ -213,13 +213,12 @@ namespace jp.co.belbefen.ysa.service.client.update.action
           {
             logger.Info("update.doDUF040 !");
 
-	        String serialnumber = serialNo;
             YsaUpdateMessageRequest req 
-                            = new YsaUpdateMessageRequest(serialnumber,
+                            = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
-            req.serialNo = serialnumber;
+            req.serialNo = serialNo;
             req.system.reqtype = YsaUpdateMessageDef.MSG_TYPE_DOWNLOAD;
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF040;
@@ -253,9 +252,8 @@ namespace jp.co.belbefen.ysa.service.client.update.action
 	      {
             logger.Info("update.doDUF050 !");
 	
-            String serialnumber = serialNo;
             YsaUpdateMessageRequest req
-                                = new YsaUpdateMessageRequest(serialnumber,
+                                = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
@@ -324,13 +322,12 @@ namespace jp.co.belbefen.ysa.service.client.update.action
 	      try
 	      {
 	        logger.Info("update.doDUF060 !");
-            String serialnumber = serialNo;
             YsaUpdateMessageRequest req
-                                = new YsaUpdateMessageRequest(serialnumber,
+                                = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
-            req.serialNo = serialnumber;
+            req.serialNo = serialNo;
             req.system.reqtype = YsaUpdateMessageDef.MSG_TYPE_DOWNLOAD;
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF060;
@@ -374,13 +371,12 @@ namespace jp.co.belbefen.ysa.service.client.update.action
 	      {
             logger.Info("update.doDUF070 !");
 
-            String serialnumber = serialNo;
             YsaUpdateMessageRequest req
-                                = new YsaUpdateMessageRequest(serialnumber,
+                                = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
-            req.serialNo = serialnumber;
+            req.serialNo = serialNo;
             req.system.reqtype = YsaUpdateMessageDef.MSG_TYPE_DOWNLOAD;
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF070;
@@ -414,13 +410,12 @@ namespace jp.co.belbefen.ysa.service.client.update.action
 	      {
             logger.Info("send.doDUF080 !");
                     
-	        String serialnumber = serialNo;
             YsaUpdateMessageRequest req
-                                = new YsaUpdateMessageRequest(serialnumber,
+                                = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
-            req.serialNo = serialnumber;
+            req.serialNo = serialNo;
             req.system.reqtype = YsaUpdateMessageDef.MSG_TYPE_REQUEST;
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF080;
@@ -452,13 +447,12 @@ namespace jp.co.belbefen.ysa.service.client.update.action
 	      {
             logger.Info("send.doDUF999 !");
 
-	        String serialnumber = serialNo;
             YsaUpdateMessageRequest req 
-                                = new YsaUpdateMessageRequest(serialnumber,
+                                = new YsaUpdateMessageRequest(serialNo,
                                                         YsadUtil.sadVertion,
                                                         YsaApplication.getYsaClientVertion());
 
-            req.serialNo = serialnumber;
+            req.serialNo = serialNo;
             req.system.reqtype = YsaUpdateMessageDef.MSG_TYPE_REQUEST;
             req.system.target = DEF_MSG_TARGET_DU01;
             req.system.function = DEF_MSG_FUNC_DUF999;

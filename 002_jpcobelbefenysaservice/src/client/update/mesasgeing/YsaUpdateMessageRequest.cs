@@ -42,16 +42,16 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
 
             // In this constructor the version attribute is added before serial-no, matching the
             // other constructor's root layout.
-            XmlNode child = dom.CreateNode(XmlNodeType.Element, "serial-no", "");
-            child.InnerText = serialNo;
+            XmlNode serialNoNode = dom.CreateNode(XmlNodeType.Element, "serial-no", "");
+            serialNoNode.InnerText = serialNo;
             XmlAttribute attr = dom.CreateAttribute("version");
             attr.Value = DEF_REQUEST_VER_100;
             dom.SelectSingleNode("/YsaUpdateRequest").Attributes.Append(attr);
-            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(child);
+            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(serialNoNode);
 
-            XmlNode child2 = dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(dom.CreateNode(XmlNodeType.Element, "request", ""));
-            child2.AppendChild(dom.CreateNode(XmlNodeType.Element, "system", ""));
-            child2.AppendChild(dom.CreateNode(XmlNodeType.Element, "param", ""));
+            XmlNode requestNode = dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(dom.CreateNode(XmlNodeType.Element, "request", ""));
+            requestNode.AppendChild(dom.CreateNode(XmlNodeType.Element, "system", ""));
+            requestNode.AppendChild(dom.CreateNode(XmlNodeType.Element, "param", ""));
 
             // system is created empty; its contents come from buildXml when toXml runs.
             system = new YsaUpdateMessageItemSystem();
@@ -68,7 +68,7 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         {
             // The OS version is read once at construction and stored as win-ver; later changes are
             // not reflected.
-            String OS_VER = OsUtil.getVertion();
+            String osVersion = OsUtil.getVertion();
             this.serialNo = serialNo;
             //DATAGRAMクラスのデータがXMLの表記でDom[xmlDomDoc]に格納される。
             dom = new XmlDocument();
@@ -78,27 +78,27 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
             attr.Value = DEF_REQUEST_VER_100;
             dom.SelectSingleNode("/YsaUpdateRequest").Attributes.Append(attr);
 
-            XmlNode child = dom.CreateNode(XmlNodeType.Element, "serial-no", "");
-            child.InnerText = serialNo;
-            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(child);
+            XmlNode serialNoNode = dom.CreateNode(XmlNodeType.Element, "serial-no", "");
+            serialNoNode.InnerText = serialNo;
+            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(serialNoNode);
 
             // Child order serial-no, sad-ver, sc-ver, win-ver, request is fixed by append order
             // and defines the element order the server receives.
-            XmlNode child1 = dom.CreateNode(XmlNodeType.Element, "sad-ver", "");
-            child1.InnerText = sad_ver;
-            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(child1);
+            XmlNode sadVerNode = dom.CreateNode(XmlNodeType.Element, "sad-ver", "");
+            sadVerNode.InnerText = sad_ver;
+            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(sadVerNode);
 
-            XmlNode child2 = dom.CreateNode(XmlNodeType.Element, "sc-ver", "");
-            child2.InnerText = sc_ver;
-            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(child2);
+            XmlNode scVerNode = dom.CreateNode(XmlNodeType.Element, "sc-ver", "");
+            scVerNode.InnerText = sc_ver;
+            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(scVerNode);
 
-            XmlNode child3 = dom.CreateNode(XmlNodeType.Element, "win-ver", "");
-            child3.InnerText = OS_VER;
-            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(child3);
+            XmlNode winVerNode = dom.CreateNode(XmlNodeType.Element, "win-ver", "");
+            winVerNode.InnerText = osVersion;
+            dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(winVerNode);
 
-            XmlNode child4 = dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(dom.CreateNode(XmlNodeType.Element, "request", ""));
-            child4.AppendChild(dom.CreateNode(XmlNodeType.Element, "system", ""));
-            child4.AppendChild(dom.CreateNode(XmlNodeType.Element, "param", ""));
+            XmlNode requestNode = dom.SelectSingleNode("/YsaUpdateRequest").AppendChild(dom.CreateNode(XmlNodeType.Element, "request", ""));
+            requestNode.AppendChild(dom.CreateNode(XmlNodeType.Element, "system", ""));
+            requestNode.AppendChild(dom.CreateNode(XmlNodeType.Element, "param", ""));
 
             system = new YsaUpdateMessageItemSystem();
         }
@@ -110,17 +110,17 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         public String toXml()
         {
 
-            XmlNode child = dom.SelectSingleNode("/YsaUpdateRequest/request/system");
+            XmlNode systemNode = dom.SelectSingleNode("/YsaUpdateRequest/request/system");
             // buildXml runs on every toXml call against the same system node, so the node is
             // emptied first and a repeated call builds the same entries once.
-            child.RemoveAll();
-            system.buildXml(dom, child);
+            systemNode.RemoveAll();
+            system.buildXml(dom, systemNode);
             if (paramXml != "")
             {
-                XmlNode child2 = dom.SelectSingleNode("/YsaUpdateRequest/request/param");
+                XmlNode paramNode = dom.SelectSingleNode("/YsaUpdateRequest/request/param");
                 // paramXml is inserted as raw markup; it must be a well-formed fragment or setting
                 // InnerXml throws.
-                child2.InnerXml = paramXml;
+                paramNode.InnerXml = paramXml;
             }
             return dom.OuterXml;
         }

@@ -41,9 +41,8 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         /// </summary>
         public string GetResultXml()
         {
-            XmlNode xmlSystem = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
-            String resultxml = xmlSystem.InnerText;
-            return xmlSystem.InnerText;
+            XmlNode resultNode = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
+            return resultNode.InnerText;
 
         }
         /// <summary>
@@ -51,8 +50,7 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         /// </summary>
         public string GetOuterXml()
         {
-            XmlNode xmlSystem = dom.SelectSingleNode("/YsaUpdateResponse");
-            return xmlSystem.OuterXml;
+            return dom.SelectSingleNode("/YsaUpdateResponse").OuterXml;
 
         }
         /// <summary>
@@ -60,14 +58,13 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         /// </summary>
         public string GetResultTargetNodeText(string xpath)
         {
-            XmlNode xmlSystem = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
-            XmlNode elm = xmlSystem.SelectSingleNode(xpath);
+            XmlNode resultNode = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
+            XmlNode elm = resultNode.SelectSingleNode(xpath);
             if (elm == null)
             {
                 return "";
             }
-            String itemcode = elm.InnerText;
-            return itemcode;
+            return elm.InnerText;
 
         }
         /// <summary>
@@ -75,10 +72,8 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
         /// </summary>
         public XmlNode GetResultTargetNode(string xpath)
         {
-            XmlNode xmlSystem = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
-            XmlNode elm = xmlSystem.SelectSingleNode(xpath);
-
-            return elm;
+            XmlNode resultNode = dom.SelectSingleNode("/YsaUpdateResponse/response/result");
+            return resultNode.SelectSingleNode(xpath);
 
         }
 

@@ -33,16 +33,10 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
 
             if (request.system.reqtype.Equals(YsaUpdateMessageDef.MSG_TYPE_REQUEST))
             {
-                String mes = request.toXml();
-
-                col.AddStringValue(DEF_REQUEST_XML_FORM_NAME, mes);
-                String headerStr =
-                    conn.httpSsoMessaging.sendFormAndGetMessage(
+                col.AddStringValue(DEF_REQUEST_XML_FORM_NAME, request.toXml());
+                return conn.httpSsoMessaging.sendFormAndGetMessage(
                         YsaUrlUtil.GetUpdateActionUrl(request.system.target, request.system.reqtype),
                         col);
-
-
-                return headerStr;
             }
             else if (request.system.reqtype.Equals(YsaUpdateMessageDef.MSG_TYPE_UPLOAD))
             {
@@ -55,11 +49,9 @@ namespace jp.co.belbefen.ysa.service.client.update.mesasgeing
                     }
                 }
 
-                String headerStr =
-                    conn.httpSsoMessaging.sendMultiFormAndGetMessage(
+                return conn.httpSsoMessaging.sendMultiFormAndGetMessage(
                         YsaUrlUtil.GetUpdateActionUrl(request.system.target, request.system.reqtype),
                         col);
-                return headerStr;
             }
             return "";
         }
