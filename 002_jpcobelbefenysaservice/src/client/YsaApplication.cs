@@ -154,8 +154,7 @@ namespace jp.co.belbefen.ysa.service.client
         /// <returns></returns>
         public static string getYsaClientVertion()
         {
-            FileVersionInfo FVI = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location);
-            return FVI.FileVersion;
+            return FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion;
         }
 
         /// <summary>

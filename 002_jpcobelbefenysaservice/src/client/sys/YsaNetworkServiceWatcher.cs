@@ -13,9 +13,8 @@ namespace jp.co.belbefen.ysa.service.client.sys
 
         public static void start()
         {
-            TimerCallback tm = new TimerCallback(doWatch);
             // スレッドを生成し、待たずに60秒間隔でdoWatchを呼び出す
-            timer = new System.Threading.Timer(tm, null, 0, 60 * 1000);
+            timer = new Timer(new TimerCallback(doWatch), null, 0, 60 * 1000);
         }
         /// <summary>
         /// the watch

@@ -24,7 +24,7 @@ namespace jp.co.belbefen.ysa.service.client.update
         /// </summary>
         public ReportProgress progress;
         private YsaModuleChecker ysaModuleChecker;
-        private static readonly ILog logger = LogManager.GetLogger((MethodBase.GetCurrentMethod().DeclaringType));
+        private static readonly ILog logger = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         private String DEF_UPDATER = "UPD";
         private String DEF_SERVICE_CLIENT = "YSASC";
         private String DEF_DIRECT = "YSAD";
@@ -39,7 +39,6 @@ namespace jp.co.belbefen.ysa.service.client.update
         private bool cleanBackup()
         {
 
-            bool res = true;
             YsaUpdateService.logger.Debug("backup clean start >" + YsaProperty.V_SC_CFG_DIR_APPLICATION);
             foreach (String fileName in Directory.GetFiles(YsaProperty.V_SC_CFG_DIR_APPLICATION, "*.sabk", System.IO.SearchOption.AllDirectories))
             {
@@ -56,7 +55,7 @@ namespace jp.co.belbefen.ysa.service.client.update
                     return false;
                 }
             }
-            return res;
+            return true;
 
         }
 

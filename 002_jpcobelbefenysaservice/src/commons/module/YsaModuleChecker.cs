@@ -50,10 +50,10 @@ namespace jp.co.belbefen.ysa.service.commons.module
                 // The diff document starts fresh on every init, carrying the local release version
                 // and an empty files list that addDiffModule fills.
                 domDiff.LoadXml("<ysa-soft-version></ysa-soft-version>");
-                XmlElement xe1 = domDiff.CreateElement("relese-version");
+                XmlElement releseVersionNode = domDiff.CreateElement("relese-version");
 
-                xe1.InnerText = Convert.ToString(getReleseVersion());
-                domDiff.SelectSingleNode("ysa-soft-version").AppendChild(xe1);
+                releseVersionNode.InnerText = Convert.ToString(getReleseVersion());
+                domDiff.SelectSingleNode("ysa-soft-version").AppendChild(releseVersionNode);
                 domDiff.SelectSingleNode("ysa-soft-version").AppendChild(domDiff.CreateElement("files"));
             }
             catch(Exception e)
@@ -138,8 +138,8 @@ namespace jp.co.belbefen.ysa.service.commons.module
             // diffFileCount is never reset here, so calling this twice without a new init adds to
             // the earlier count.
             XmlNodeList fileNodeList = moduleXml.SelectNodes("/ysa-soft-version/files/file-info");
-            DateTime d = DateTime.Now;
-            int num = 0;
+            DateTime startTime = DateTime.Now;
+            int existingFileCount = 0;
             foreach (XmlNode node in fileNodeList)
             {
                 string filePath = node.SelectSingleNode("./file-path").InnerText;
@@ -164,20 +164,20 @@ namespace jp.co.belbefen.ysa.service.commons.module
                 }
                 
                 string fileName = node.SelectSingleNode("./file-name").InnerText;
-                XmlNode hNode = node.SelectSingleNode("./hash");
+                XmlNode hashNode = node.SelectSingleNode("./hash");
                 // An entry without a hash node compares against an empty string, so an existing
                 // file is always counted as changed.
                 string hash = "";
-                if (hNode != null)
+                if (hashNode != null)
                 {
-                    hash = hNode.InnerText;
+                    hash = hashNode.InnerText;
                 }
                 tmpPath = Path.Combine(Path.Combine(appPath, tmpPath), fileName);
                 if (System.IO.File.Exists(tmpPath))
                 {
                     string fHash = Md5.getHashKey(new System.IO.FileInfo(tmpPath));
-                    // num counts only files that exist locally, not all listed entries.
-                    num++;
+                    // Only files that exist locally are counted, not all listed entries.
+                    existingFileCount++;
                     if (!hash.Equals(fHash))
                     {
                         diffFileCount++;
@@ -192,10 +192,10 @@ namespace jp.co.belbefen.ysa.service.commons.module
                     addDiffModule(filePath, fileName);
                 }
             }
-            DateTime d2 = DateTime.Now;
-            logger.Debug(num);
-            logger.Debug(d.ToLongTimeString());
-            logger.Debug(d2.ToLongTimeString());
+            DateTime endTime = DateTime.Now;
+            logger.Debug(existingFileCount);
+            logger.Debug(startTime.ToLongTimeString());
+            logger.Debug(endTime.ToLongTimeString());
             // True means every listed file exists and matches its hash; an empty file list also
             // returns true.
             if (diffFileCount != 0)

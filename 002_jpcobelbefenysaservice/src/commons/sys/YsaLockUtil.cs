@@ -12,7 +12,7 @@ namespace jp.co.belbefen.ysa.service.commons.sys
         /// <summary>
         /// ストリーム
         /// </summary>
-        private FileStream lockSteam;
+        private FileStream lockStream;
 
         public YsaLockItem(string lockFile)
         {
@@ -69,7 +69,7 @@ namespace jp.co.belbefen.ysa.service.commons.sys
             {
                 if (!isLocked())
                 {
-                    this.lockSteam = new FileStream(this.lockFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None);
+                    this.lockStream = new FileStream(this.lockFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None);
                     return false;
                 }
                 return true;
@@ -96,10 +96,10 @@ namespace jp.co.belbefen.ysa.service.commons.sys
                     return true;
                 }
 
-                if (this.lockSteam != null)
+                if (this.lockStream != null)
                 {
-                    this.lockSteam.Close();
-                    this.lockSteam = null;
+                    this.lockStream.Close();
+                    this.lockStream = null;
                 }
                 return true;
             }
