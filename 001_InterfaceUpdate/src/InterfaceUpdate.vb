@@ -46,7 +46,7 @@ Public Class InterfaceUpdate
     Private Declare Function HID_CP2110_FlashExit Lib "HID_CP2110" () As Integer
     Private Declare Function HID_CP2110_FlashWordWrite Lib "HID_CP2110" _
                      (ByVal Address As UInt32, ByVal Len As Integer, ByVal Data() As Byte) As Integer
-    Private Declare Function HID_CP2110_Open Lib "HID_CP2110" (ByVal ProductID As Integer, ByVal ByValVendorID As Integer, ByRef devID As Integer) As Integer
+    Private Declare Function HID_CP2110_Open Lib "HID_CP2110" (ByVal ProductID As Integer, ByVal VendorID As Integer, ByRef devID As Integer) As Integer
     Private Declare Function HID_CP2110_ReadVersion Lib "HID_CP2110" (ByVal FirmwareVersion As String, ByVal Dllversion As String) As Integer
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
@@ -71,7 +71,7 @@ Public Class InterfaceUpdate
             End If
 
             If 0 = reterr Then
-                Dim dia As New Dialog1()
+                Dim confirmDialog As New Dialog1()
 
                 Dim inFileName As New StringBuilder()
                 Dim inVersion As New StringBuilder()
@@ -87,43 +87,43 @@ Public Class InterfaceUpdate
                 ' key fails before anything is flashed.
                 Dim sr As New System.IO.StreamReader(System.Windows.Forms.Application.StartupPath & "\" & inFileName.ToString)
 
-                dia.TextBox1.Text = FirmwareVersion.Substring(0, FirmwareVersion.IndexOf(vbNullChar))
-                dia.TextBox2.Text = inVersion.ToString
+                confirmDialog.TextBox1.Text = FirmwareVersion.Substring(0, FirmwareVersion.IndexOf(vbNullChar))
+                confirmDialog.TextBox2.Text = inVersion.ToString
 
                 Me.Visible = False
-                dia.ShowDialog(Me)
+                confirmDialog.ShowDialog(Me)
                 Me.Visible = True
 
                 ' Retry leaves the device open for the next click. Any other result except OK
                 ' closes it.
-                Select Case dia.DialogResult
+                Select Case confirmDialog.DialogResult
                     Case DialogResult.Retry
                         sr.Close()
                         Exit Sub
                     Case DialogResult.OK
-                        Dim dia2 As New FormUpdate()
-                        Dim dia3 As New FormVerify()
+                        Dim updateForm As New FormUpdate()
+                        Dim verifyForm As New FormVerify()
 
                         OK_Button.Enabled = False
                         Cancel_Button.Enabled = False
 
-                        dia2.Show(Me)
+                        updateForm.Show(Me)
                         ' Lets the progress form paint before the blocking flash calls run on the
                         ' UI thread.
                         Application.DoEvents()
 
                         reterr = HID_CP2110_FlashEnv()
                         If 0 = reterr Then
-                            Dim dia4 As New DialogNG()
+                            Dim ngDialog As New DialogNG()
 
                             Try
                                 FileWrite(sr)
                                 sr.Close()
                                 reterr = HID_CP2110_FlashExit()
                                 If 0 = reterr Then
-                                    dia2.Close()
+                                    updateForm.Close()
 
-                                    dia3.Show(Me)
+                                    verifyForm.Show(Me)
                                     Application.DoEvents()
 
                                     Thread.Sleep(1000)
@@ -135,12 +135,12 @@ Public Class InterfaceUpdate
                                     g_devID = 0
                                     If 0 = reterr Then
 
-                                        Dim dia5 As New DialogOK()
+                                        Dim okDialog As New DialogOK()
 
-                                        dia3.Close()
-                                        dia5.TextBox1.Text = FirmwareVersion.Substring(0, FirmwareVersion.IndexOf(vbNullChar))
+                                        verifyForm.Close()
+                                        okDialog.TextBox1.Text = FirmwareVersion.Substring(0, FirmwareVersion.IndexOf(vbNullChar))
                                         Me.Visible = False
-                                        dia5.ShowDialog(Me)
+                                        okDialog.ShowDialog(Me)
 
                                         Me.Close()
                                         Exit Sub
@@ -151,17 +151,17 @@ Public Class InterfaceUpdate
                                 ' show their message instead.
                                 Throw New System.ApplicationException("")
                             Catch ex As ApplicationException
-                                dia2.Close()
-                                dia3.Close()
+                                updateForm.Close()
+                                verifyForm.Close()
                                 Me.Visible = False
-                                dia4.ShowDialog(Me)
+                                ngDialog.ShowDialog(Me)
                                 Me.Visible = True
                                 Me.Close()
                                 Exit Sub
 
                             Catch ex As Exception
-                                dia2.Close()
-                                dia3.Close()
+                                updateForm.Close()
+                                verifyForm.Close()
                                 MessageBox.Show(ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                 Me.Close()
                                 Exit Sub
@@ -172,7 +172,7 @@ Public Class InterfaceUpdate
                             sr.Close()
                             OK_Button.Enabled = True
                             Cancel_Button.Enabled = True
-                            dia2.Close()
+                            updateForm.Close()
                         End If
                     Case Else
                         sr.Close()
@@ -188,12 +188,9 @@ Public Class InterfaceUpdate
             HID_CP2110_Close(g_devID)
             g_devID = 0
 
-            Dim fo As New DialogVI()
-            Dim r As DialogResult
+            Dim notFoundDialog As New DialogVI()
 
-            r = fo.ShowDialog(Me)
-
-            If r = DialogResult.Cancel Then
+            If notFoundDialog.ShowDialog(Me) = DialogResult.Cancel Then
                 Me.Close()
             End If
 
@@ -458,7 +455,7 @@ Public Class InterfaceUpdate
 
                     ' Reads type + 1 address bytes, which is 2, 3 or 4. For S1 with count 19, Len
                     ' ends as 16 data bytes.
-                    For IAa As Integer = 0 To retpar
+                    For addressByte As Integer = 0 To retpar
                         Address *= &H100
                         Address += C2toHex(bytesData(ix), bytesData(ix + 1))
 
@@ -468,8 +465,8 @@ Public Class InterfaceUpdate
 
                     ' Runs Len + 1 times, so the checksum byte also passes through C2toHex into
                     ' the sum.
-                    For ix2 As Integer = 0 To Len
-                        Data(ix2) = C2toHex(bytesData(ix), bytesData(ix + 1))
+                    For dataIndex As Integer = 0 To Len
+                        Data(dataIndex) = C2toHex(bytesData(ix), bytesData(ix + 1))
                         ix += 2
                     Next
 
@@ -509,7 +506,7 @@ Public Class InterfaceUpdate
     End Sub
 
     Private Sub setAllTextData(langType As String)
-        Dim sROnlySOut As String = ""
+        Dim tableText As String = ""
         Try
             Dim dataFilePath As String = "LANG\" + langType
             ' These two tables are read as Shift_JIS. All others are read as UTF-16 little-endian
@@ -517,15 +514,15 @@ Public Class InterfaceUpdate
             If langType = "LangJapanese.tbl" Or langType = "LangEnglish.tbl" Then
                 Dim streamReader As New System.IO.StreamReader(dataFilePath, Encoding.GetEncoding("shift_jis"))
 
-                sROnlySOut = streamReader.ReadToEnd()
+                tableText = streamReader.ReadToEnd()
                 streamReader.Close()
             Else
                 Dim streamReader As New System.IO.StreamReader(dataFilePath, Encoding.GetEncoding(1200))
 
-                sROnlySOut = streamReader.ReadToEnd()
+                tableText = streamReader.ReadToEnd()
                 streamReader.Close()
             End If
-            LanguageData.languageTableDeliminator(sROnlySOut)
+            LanguageData.languageTableDeliminator(tableText)
         Catch ex As Exception
             MessageBox.Show("Language table file open error.", "")
             Me.Close()
@@ -537,11 +534,9 @@ Public Class InterfaceUpdate
         SelectLanguageBox.Items.Clear()
         Dim langPath As String = IO.Directory.GetCurrentDirectory() + "\LANG"
         Try
-            Dim getFiles As String() = System.IO.Directory.GetFiles(langPath, "*.tbl")
-            Dim actualPath As String = ""
-            For Each file As String In getFiles
-                actualPath = file
-                canLanguageItemPath.Add(actualPath)
+            Dim tableFiles As String() = System.IO.Directory.GetFiles(langPath, "*.tbl")
+            For Each file As String In tableFiles
+                canLanguageItemPath.Add(file)
                 SelectLanguageBox.Items.Add(System.IO.Path.GetFileName(file))
             Next
         Catch ex As Exception
@@ -566,18 +561,11 @@ Public Class InterfaceUpdate
         Me.Text = LanguageData.getLanguageData(CStr(Me.Tag))
     End Sub
 
-    Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles SelectLanguageBox.SelectedIndexChanged
+    Private Sub SelectLanguageBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles SelectLanguageBox.SelectedIndexChanged
         Try
-            Dim arrayPath As String()
-            ReDim arrayPath(canLanguageItemPath.Count)
-            Dim count As Integer = 0
-            For Each itemPath As String In canLanguageItemPath
-                arrayPath(count) = itemPath
-                count = count + 1
-            Next
             ' SelectedIndex matches canLanguageItemPath, because items and paths are added in the
             ' same order.
-            setAllTextData(System.IO.Path.GetFileName(arrayPath(SelectLanguageBox.SelectedIndex)))
+            setAllTextData(System.IO.Path.GetFileName(canLanguageItemPath(SelectLanguageBox.SelectedIndex)))
         Catch ex As Exception
 
         End Try
